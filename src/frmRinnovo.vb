@@ -161,6 +161,12 @@ Public Class frmRinnovo
 
     End Sub
 
+    ' The licence code is typed only by who already has it: the box and its label follow that choice.
+    Private Sub optAttivazione_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles optAttivazione.CheckedChanged
+        txtLicenza.Enabled = optAttivazione.Checked
+        lblAttivaLicenza.Enabled = optAttivazione.Checked
+    End Sub
+
     ''' <summary>
     ''' Indietro moves back one step. Returning to grp1 hides the button again, because grp1 is the
     ''' first step.
